@@ -75,6 +75,7 @@ Public MustInherit Class DispatchObject
         Public Sub ReleaseFuncDesc(ByVal pFuncDesc As IntPtr) Implements ITypeInfo.ReleaseFuncDesc
             Marshal.FreeCoTaskMem(pFuncDesc)
         End Sub
+
         ' FileManager calls none of the members below.
         Public Sub AddressOfMember(ByVal memid As Integer, ByVal invKind As INVOKEKIND, ByRef ppv As IntPtr) Implements ITypeInfo.AddressOfMember
             Throw New NotImplementedException()
