@@ -59,9 +59,9 @@ Imports Microsoft.VisualBasic.CompilerServices
         ' the CryptoStream also closes the stream beneath it, so this keeps the caller's stream
         ' open.
         Dim memStream As New MemoryStream
-        ' The key comes from passKey through PBKDF2 with a fixed salt, 16 bytes long, so AES-128.
-        ' The same passKey always gives the same key, which loading relies on. The IV is random
-        ' for each instance and is stored in the file instead.
+        ' The key comes from passKey through PBKDF2 with a random 16-byte salt, and is 16 bytes
+        ' long, so AES-128. The salt and the IV are random for each instance and are stored in the
+        ' file, which loading relies on.
         Dim symSaver As RijndaelManaged
 
         ' Encrypt
@@ -73,12 +73,15 @@ Imports Microsoft.VisualBasic.CompilerServices
         symSaver = New RijndaelManaged() With {.Padding = PaddingMode.PKCS7}
 
         ' Set symmetric key
-        symSaver.Key = New Rfc2898DeriveBytes(passKey, UTF8Encoding.UTF8.GetBytes("elvavel")).GetBytes(16)
-        ' Write the symmetric IV to the stream (same as writing to a file)
-        stream.Write(BitConverter.GetBytes(symSaver.IV.Length), 0, 4) ' Write length of IV
-        ' Together with the length written just above, the layout is: a 4-byte IV length in
-        ' machine byte order, the IV, then the encrypted gzip of the XML. For example, a 16-byte
-        ' IV gives a header of 10 00 00 00 on little-endian machines, followed by 16 IV bytes.
+        Dim keyDeriver As New Rfc2898DeriveBytes(passKey, 16)
+        symSaver.Key = keyDeriver.GetBytes(16)
+        ' Write the salt and the symmetric IV to the stream (same as writing to a file)
+        stream.Write(BitConverter.GetBytes(keyDeriver.Salt.Length + symSaver.IV.Length), 0, 4) ' Write length of salt and IV
+        ' Together with the length written just above, the layout is: a 4-byte length of salt and
+        ' IV in machine byte order, the salt, the IV, then the encrypted gzip of the XML. For
+        ' example, a 16-byte salt and a 16-byte IV give a header of 20 00 00 00 on little-endian
+        ' machines, followed by the 32 bytes.
+        stream.Write(keyDeriver.Salt, 0, keyDeriver.Salt.Length) ' Write salt
         stream.Write(symSaver.IV, 0, symSaver.IV.Length) ' Write IV
         ' Create cryptostream object - get the symmetric encryption transform
         ' Create the gzip stream - pass in the encryption stream
@@ -184,11 +187,20 @@ Imports Microsoft.VisualBasic.CompilerServices
         '  deserialize object
         symLoader = New RijndaelManaged() With {.Padding = PaddingMode.PKCS7}
 
-        ' Set symmetric key
-        symLoader.Key = New Rfc2898DeriveBytes(passKey, UTF8Encoding.UTF8.GetBytes("elvavel")).GetBytes(16)
         ' The IV must be read before the CryptoStream is created. This leaves the stream
         ' positioned at the start of the ciphertext and gives the decryptor the IV it needs.
-        symLoader.IV = ReadByteArray(stream)
+        Dim saltAndIV As Byte() = ReadByteArray(stream)
+        Dim salt As Byte() = UTF8Encoding.UTF8.GetBytes("elvavel")
+        Dim iv As Byte() = saltAndIV
+        ' A 16-byte salt comes before the 16-byte IV. Older files hold only the IV and were saved
+        ' with the fixed salt above.
+        If saltAndIV.Length = 32 Then
+            salt = saltAndIV.Take(16).ToArray()
+            iv = saltAndIV.Skip(16).ToArray()
+        End If
+        ' Set symmetric key
+        symLoader.Key = New Rfc2898DeriveBytes(passKey, salt).GetBytes(16)
+        symLoader.IV = iv
         ' Create cryptostream object - get the symmetric decryption transform
         ' Create the gzip stream - pass in the decryption stream
         ' Create XML serialization object

@@ -15,19 +15,28 @@ Public Class StreamTests
     End Function
 
     <Fact>
-    Public Sub EncryptedStreamStartsWithTheIVAndLoadsBackWithTypes()
+    Public Sub EncryptedStreamStartsWithSaltAndIVAndLoadsBackWithTypes()
         Dim stream As New MemoryStream
         _manager.SaveFluidsetFileEncrypted("pass", stream, SampleFile())
         Dim bytes As Byte() = stream.ToArray()
-        ' A 4-byte IV length, the 16-byte AES IV, then whole 16-byte cipher blocks.
-        Assert.Equal(16, BitConverter.ToInt32(bytes, 0))
-        Assert.True(bytes.Length > 20 AndAlso (bytes.Length - 20) Mod 16 = 0)
+        ' A 4-byte length, a 16-byte salt and the 16-byte AES IV, then whole 16-byte cipher blocks.
+        Assert.Equal(32, BitConverter.ToInt32(bytes, 0))
+        Assert.True(bytes.Length > 36 AndAlso (bytes.Length - 36) Mod 16 = 0)
+        ' Each save draws its own salt, so one pass key does not give one key for every file.
+        Dim again As New MemoryStream
+        _manager.SaveFluidsetFileEncrypted("pass", again, SampleFile())
+        Assert.NotEqual(bytes.Take(20), again.ToArray().Take(20))
 
         Dim loaded As FluidSetFile = _manager.LoadFluidsetFileEncrypted("pass", New MemoryStream(bytes))
         Assert.Equal("3.0", loaded.Version)
         Assert.Equal(3, Assert.IsType(Of Integer)(loaded.Instrument.GetValue("iChannelCount")))
         Dim points As Point() = Assert.IsType(Of Point())(loaded.FluidSets(0).GetValue("LUTElements"))
         Assert.Equal({1.5, 2.5, 3, 4}, points.SelectMany(Function(point) {point.Dx, point.Dy}))
+
+        ' Saved with "pass" when the header held only the IV and the salt was fixed.
+        Dim olderFile As Byte() = Convert.FromBase64String(
+            "EAAAACtsIqewvWsQi0uAytwzodBpUcqdEOPMCDMwqV0Q2Y2uqYzvLg/Al/38RGpWuApip2G5B0xZxXtspouYDKHafQmmemfw81e8tAo/ol9chLFbyW+h+ixvEKIBtBJKJulnb9LocpwEwtlGqq0KR7Mb1wYqVk2V6wT7QutXb4mRv27TxELJNJcBfPQuCaZr0pHyL9ISaa8i9cqnvecEkWrUHRatIXIBWsnmRXVv2OwbFyRKI/HaEyPwv9gbymOsFUJYcg==")
+        Assert.Equal("3.0", _manager.LoadFluidsetFileEncrypted("pass", New MemoryStream(olderFile)).Version)
     End Sub
 
     <Fact>
