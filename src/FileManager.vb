@@ -482,6 +482,8 @@ Imports Microsoft.VisualBasic.CompilerServices
         Dim pITypeInfo As Runtime.InteropServices.ComTypes.ITypeInfo = _
             DirectCast(Runtime.InteropServices.Marshal.GetTypedObjectForIUnknown(pITypeInfoPtr,
                 GetType(Runtime.InteropServices.ComTypes.ITypeInfo)), Runtime.InteropServices.ComTypes.ITypeInfo)
+        ' pITypeInfo holds its own reference, so the one that GetTypeInfo handed out is released.
+        Runtime.InteropServices.Marshal.Release(pITypeInfoPtr)
 
         'Use ITypeInfo::GetTypeAttr to retrieve a TYPEATTR structure, which holds the number of implemented
         '	types (custom interfaces) and the number of functions:
