@@ -598,7 +598,6 @@ Imports Microsoft.VisualBasic.CompilerServices
         ' Any logging failure is rethrown as an ApplicationException carrying the text gathered so
         ' far.
         Try
-            Dim eventLog As New EventLog(_constEventLogName, ".", _constEventSourceName)
             Dim currentError As Exception = exceptionMessage
             Dim nrOfInnerExceptions As Integer = 0
             ' At most three levels are logged: the exception and two inner ones. For example, a
@@ -618,7 +617,9 @@ Imports Microsoft.VisualBasic.CompilerServices
             End If
 
             ' Write the error to the eventLog
-            eventLog.WriteEntry(stringBuilder.ToString(), EventLogEntryType.Error)
+            Using eventLog As New EventLog(_constEventLogName, ".", _constEventSourceName)
+                eventLog.WriteEntry(stringBuilder.ToString(), EventLogEntryType.Error)
+            End Using
 
         Catch securityException As System.Security.SecurityException
             'Security exception when trying to write something to the eventlogSource
