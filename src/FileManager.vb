@@ -92,8 +92,8 @@ Imports Microsoft.VisualBasic.CompilerServices
             ' encrypted before the final PKCS7 block is written. The ciphertext is only complete
             ' once both Using blocks end, which is why memStream is read after them.
             Using zipStream As New GZipStream(encryptStream, CompressionMode.Compress)
-                Dim soapFormatter = New XmlSerializer(GetType(FluidSetFile))
-                soapFormatter.Serialize(zipStream, fluidSetFile)
+                Dim serializer = New XmlSerializer(GetType(FluidSetFile))
+                serializer.Serialize(zipStream, fluidSetFile)
             End Using
         End Using
 
@@ -102,8 +102,8 @@ Imports Microsoft.VisualBasic.CompilerServices
     End Sub
 
     <ComVisible(False)> Public Sub SaveFluidsetFileUnEncrypted(ByVal stream As Stream, ByVal fluidSetFile As FluidSetFile)
-        Dim soapFormatter = New XmlSerializer(GetType(FluidSetFile))
-        soapFormatter.Serialize(stream, fluidSetFile)
+        Dim serializer = New XmlSerializer(GetType(FluidSetFile))
+        serializer.Serialize(stream, fluidSetFile)
     End Sub
 #End Region
 
@@ -208,8 +208,8 @@ Imports Microsoft.VisualBasic.CompilerServices
         Using decryptStream As New CryptoStream(stream, symLoader.CreateDecryptor(), CryptoStreamMode.Read)
             ' Disposing these streams also closes the stream that was passed in.
             Using zipStream As New GZipStream(decryptStream, CompressionMode.Decompress)
-                Dim soapFormatter = New XmlSerializer(GetType(FluidSetFile))
-                ret = DirectCast(soapFormatter.Deserialize(zipStream), FluidSetFile)
+                Dim serializer = New XmlSerializer(GetType(FluidSetFile))
+                ret = DirectCast(serializer.Deserialize(zipStream), FluidSetFile)
             End Using
         End Using
 
@@ -219,8 +219,8 @@ Imports Microsoft.VisualBasic.CompilerServices
     <ComVisible(False)> Public Function LoadFluidsetFileUnEncrypted(ByVal stream As Stream) As FluidSetFile
         Dim ret As FluidSetFile
 
-        Dim soapFormatter = New XmlSerializer(GetType(FluidSetFile))
-        ret = DirectCast(soapFormatter.Deserialize(stream), FluidSetFile)
+        Dim serializer = New XmlSerializer(GetType(FluidSetFile))
+        ret = DirectCast(serializer.Deserialize(stream), FluidSetFile)
 
         Return ret
     End Function
