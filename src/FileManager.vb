@@ -217,12 +217,8 @@ Imports Microsoft.VisualBasic.CompilerServices
     End Function
 
     <ComVisible(False)> Public Function LoadFluidsetFileUnEncrypted(ByVal stream As Stream) As FluidSetFile
-        Dim ret As FluidSetFile
-
         Dim serializer = New XmlSerializer(GetType(FluidSetFile))
-        ret = DirectCast(serializer.Deserialize(stream), FluidSetFile)
-
-        Return ret
+        Return DirectCast(serializer.Deserialize(stream), FluidSetFile)
     End Function
 
     Private Function LoadFluidsetFile(ByVal filePath As String, ByVal passKey As String, ByVal isEncrypted As Boolean) As FluidSetFile
@@ -354,9 +350,7 @@ Imports Microsoft.VisualBasic.CompilerServices
     End Function
 
     Private Sub SetPolUs(ByVal fluidSet As Object, ByVal lPolValues As Double())
-        Dim pol As Double
         For index As Integer = 0 To lPolValues.Length - 1
-            pol = lPolValues(index)
             fluidSet.SetPolUs(index, lPolValues(index))
         Next
     End Sub
@@ -445,8 +439,7 @@ Imports Microsoft.VisualBasic.CompilerServices
             If pnt IsNot Nothing Then ' Add the lut element
                 Dim parameters() As Object
                 Dim refs() As Boolean
-                Dim sRet As String = String.Empty
-                parameters = {pnt.Dx, pnt.Dy, sRet}
+                parameters = {pnt.Dx, pnt.Dy, String.Empty}
                 refs = {False, False, True}
                 NewLateBinding.LateCall(fluidSet, Nothing, constAddLUTElement, parameters, Nothing, Nothing, refs, True)
                 ' The third argument returns an error text; any non-empty text stops loading at
