@@ -586,12 +586,12 @@ Imports Microsoft.VisualBasic.CompilerServices
         Return buffer
     End Function
 
-    Private Sub WriteToEventLog(ByVal exceptionMessage As Exception)
+    Private Sub WriteToEventLog(ByVal exceptionToLog As Exception)
         Dim stringBuilder As New StringBuilder
         ' Any logging failure is rethrown as an ApplicationException carrying the text gathered so
         ' far.
         Try
-            Dim currentError As Exception = exceptionMessage
+            Dim currentError As Exception = exceptionToLog
             Dim nrOfInnerExceptions As Integer = 0
             ' At most three levels are logged: the exception and two inner ones. For example, a
             ' chain of four logs only the first three.
